@@ -175,8 +175,10 @@ Module Module_OPT1
                 Try
                     ' Item throws when no contractor has this code. The catch creates the
                     ' contractor instead, so a missing code ends up as a new record rather than an
-                    ' error.
+                    ' error; with "!NIEOKREŚLONY!" chosen on the form, that contractor is used.
                     rPlatnik = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & Replace(_JK_Dokument.Naglowek.PLATNIK.Kod & "", "'", "''") & "'")
+                Catch ex As Exception When form1.RadioButton_Nieokreslony.Checked
+                    rPlatnik = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
                 Catch ex As Exception
                     rPlatnik = JK_OPT_Dodaj_KNT_dla_VAT(JK_OPT_Login, JK_OPT_Sesja, False, False, False, "", _JK_Dokument.Naglowek.PLATNIK.Kod & "", _JK_Dokument.Naglowek.PLATNIK.Nip & "", _JK_Dokument.Naglowek.PLATNIK.Nazwa1 & " " & _JK_Dokument.Naglowek.PLATNIK.Nazwa2 & " " & _JK_Dokument.Naglowek.PLATNIK.Nazwa3, _JK_Dokument.Naglowek.PLATNIK.Adres.KodPocztowy & "", _JK_Dokument.Naglowek.PLATNIK.Adres.Miasto & "", _JK_Dokument.Naglowek.PLATNIK.Adres.Ulica & "", _JK_Dokument.Naglowek.PLATNIK.Adres.Telefon & "", _JK_Dokument.Naglowek.PLATNIK.Adres.Email & "", "Polska")
                 End Try
@@ -214,6 +216,8 @@ Module Module_OPT1
                 Dim rOdbiorca As New CDNHeal.Kontrahent
                 Try
                     rOdbiorca = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & Replace(_JK_Dokument.Naglowek.ODBIORCA.Kod & "", "'", "''") & "'")
+                Catch ex As Exception When form1.RadioButton_Nieokreslony.Checked
+                    rOdbiorca = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
                 Catch ex As Exception
                     rOdbiorca = JK_OPT_Dodaj_KNT_dla_VAT(JK_OPT_Login, JK_OPT_Sesja, False, False, False, "", _JK_Dokument.Naglowek.ODBIORCA.Kod & "", _JK_Dokument.Naglowek.ODBIORCA.Nip & "", _JK_Dokument.Naglowek.ODBIORCA.Nazwa1 & " " & _JK_Dokument.Naglowek.ODBIORCA.Nazwa2 & " " & _JK_Dokument.Naglowek.ODBIORCA.Nazwa3, _JK_Dokument.Naglowek.ODBIORCA.Adres.KodPocztowy & "", _JK_Dokument.Naglowek.ODBIORCA.Adres.Miasto & "", _JK_Dokument.Naglowek.ODBIORCA.Adres.Ulica & "", _JK_Dokument.Naglowek.ODBIORCA.Adres.Telefon & "", _JK_Dokument.Naglowek.ODBIORCA.Adres.Email & "", "Polska")
                 End Try
@@ -273,8 +277,8 @@ Module Module_OPT1
 
                 ' The full number is split on "/". T1 and D1 are tested on segment 0 first; every
                 ' other branch reads segment 3. So a number with fewer than four segments that
-                ' does not start with T1 raises IndexOutOfRangeException, the outer handler logs
-                ' it, and the document is not saved.
+                ' starts with neither T1 nor D1 raises IndexOutOfRangeException, the outer handler
+                ' logs it, and the document is not saved.
                 If Not rDokument.TypDokumentu = 301 Then
                     Dim tbl_numer = (_JK_Dokument.Naglowek.NUMER_PELNY & "").Split("/")
                     If tbl_numer(0) = "T1" Then
@@ -282,6 +286,9 @@ Module Module_OPT1
                         ' The chosen segment is converted implicitly to Integer, so a non-numeric
                         ' segment throws. For example, "T1/123" gives definition T1 and number
                         ' 123.
+                        Numer = tbl_numer(1)
+                    ElseIf tbl_numer(0) = "D1" Then
+                        Tmp_Numerator.DefinicjaDokumentu = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_Symbol = 'D1'")
                         Numer = tbl_numer(1)
                     ElseIf tbl_numer(3) = "TA" Or tbl_numer(3) = "TAO" Then
                         Tmp_Numerator.DefinicjaDokumentu = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_Symbol = '" & tbl_numer(3) & "'")
@@ -295,9 +302,6 @@ Module Module_OPT1
                     ElseIf tbl_numer(3) = "FVTO" Then
                         Tmp_Numerator.DefinicjaDokumentu = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_Symbol = '" & tbl_numer(3) & "'")
                         Numer = tbl_numer(0)
-                    ElseIf tbl_numer(0) = "D1" Then
-                        Tmp_Numerator.DefinicjaDokumentu = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_Symbol = 'D1'")
-                        Numer = tbl_numer(1)
                     ElseIf tbl_numer(3) = "DA" Then
                         Tmp_Numerator.DefinicjaDokumentu = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").item("DDf_Symbol = '" & tbl_numer(3) & "'")
                         Numer = tbl_numer(2)
