@@ -2,6 +2,15 @@ Public Class DokumentyTests
     Inherits Pomocnik
 
     <Fact>
+    Public Sub Start_OknoZFirmamiIParametrami()
+        Assert.Equal("Import HA z XML [DEMO ver.1.0.0.0]", Forma.Text)
+        Assert.Equal({"ALFA_Demo", "DELTA_Demo"}, Forma.TSCB_Wielofirmowosc.Items.Cast(Of Object).Select(Function(f) f.ToString))
+        Assert.Equal("ALFA_Demo", Forma.TSCB_Wielofirmowosc.Text)
+        Assert.Equal("SZT", Domyslna_JM)
+        Assert.Equal("przelew", _FplID)
+    End Sub
+
+    <Fact>
     Public Sub PlikXml_CzytaNaglowekKontrahentowIPozycje()
         Forma.W400PL(Dokument("45/a/b/FVT", _Umowa:="UM/7", _Konto:="61109010140000071219812874"))
 
