@@ -16,7 +16,6 @@ Namespace JK_Bibliotekax_4
         Public Function Tabela_Select(_Kolumny As String, _Tabela As String, _Warunek As String, _Sortowanie As String, _Komunikat As Boolean, _Limit As Integer) As DataTable
             Dim _Dane = JK_Module_Optima.JK_OPT_Login.Dane.Tables(_Tabela.Split("."c).Last())
             Dim _Widok As New DataView(_Dane, _Warunek, _Sortowanie, DataViewRowState.CurrentRows)
-            If _Kolumny.Trim = "*" Then Return _Widok.ToTable()
             Return _Widok.ToTable(False, _Kolumny.Split(","c).Select(Function(k) k.Trim).ToArray())
         End Function
 
