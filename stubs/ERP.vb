@@ -120,25 +120,23 @@ Namespace CDNBase
                 Dim _Max = Dane.Compute("Max(" & Prefiks & "ID)", "")
                 ID = If(IsDBNull(_Max), 0, CInt(_Max)) + 1
                 Wiersz = Dane.NewRow()
-                Przepisz(Me, Wiersz, True)
                 Dane.Rows.Add(Wiersz)
-            Else
-                Przepisz(Me, Wiersz, True)
             End If
+            Przepisz(Me, Wiersz, True)
             For Each _Kolekcja In Podkolekcje
                 _Kolekcja.ZapiszElementy()
             Next
         End Sub
     End Class
 
-    ''' <summary>
-    ''' A table's objects, or a parent's sub-collection (its rows carry the parent's ID in the column
-    ''' named by Klucz). Item throws when nothing matches the filter.
-    ''' </summary>
     Public MustInherit Class KolekcjaBazowa
         Friend MustOverride Sub ZapiszElementy()
     End Class
 
+    ''' <summary>
+    ''' A table's objects, or a parent's sub-collection (its rows carry the parent's ID in the column
+    ''' named by Klucz). Item throws when nothing matches the filter.
+    ''' </summary>
     Public Class Kolekcja(Of T As {Rekord, New})
         Inherits KolekcjaBazowa
         Private ReadOnly _Sesja As Sesja
