@@ -1011,7 +1011,7 @@ Public Class Form1
             Dim _Lista_Kolumna() As String = {}
 
             If _Lista_K.Trim <> "" Then
-                _Lista_Kolumna = _Lista_K.Split(",")
+                _Lista_Kolumna = Array.ConvertAll(_Lista_K.Split(","), Function(_Woz) _Woz.Trim)
             End If
 
             For Each row As DataRow In _DataTable.Rows
@@ -1096,7 +1096,7 @@ Public Class Form1
                         JK_OPT_Sesja.Save()
                         Form_Status_Dodaj_Opis(
                             "#ZZaktualizowano dane kontrahenta: " & Format(CInt(row(0) & ""), "0000").ToString.Trim &
-                            "-" & (row(3) & "").ToString.Trim, False, "", False, False)
+                            "-" & (row(13) & "").ToString.Trim, False, "", False, False)
                         TSL_Status.Text = "Zaktualizowano dane kontrahenta: " & vbNewLine & Format(CInt(row(0) & ""),
                             "0000").
                             ToString.Trim & "-" & (row(13) & "").ToString.Trim

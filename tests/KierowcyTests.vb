@@ -31,7 +31,7 @@ Public Class KierowcyTests
         Assert.Empty(JakUzytkownik(Sub() Forma.Button1.PerformClick(), _Plik))
         Assert.Equal(2, _DataTable.Rows.Count)                   ' an empty "Lista wozów" adds nothing
 
-        Forma.TextBox1.Text = "7"
+        Forma.TextBox1.Text = "2, 7"                            ' car 7 comes in by the list alone, after ", "
         Assert.Empty(JakUzytkownik(Sub() Forma.Button1.PerformClick(), _Plik))
         Assert.Equal({1, 2, 7}, _DataTable.Rows.Cast(Of DataRow).Select(Function(w) CInt(w("Woz"))))
         Forma.Button_Zapisz.PerformClick()
@@ -56,7 +56,7 @@ Public Class KierowcyTests
         Forma.Button_Zapisz.PerformClick()
         Assert.Equal(4, Wiersze("Kontrahenci").Length)
         Assert.Equal(40, Wiersze("KntAtrybuty", "KnA_PodmiotID = " & _Kowalski("Knt_ID")).Length)
-        Assert.Contains("Zaktualizowano dane kontrahenta: 0001-", Status.Text)
+        Assert.Contains("Zaktualizowano dane kontrahenta: 0001-526-000-12-46", Status.Text)
     End Sub
 
     <Fact>
