@@ -309,6 +309,7 @@ Public Class Form1
         Dim file_out As String
         Dim sw As StreamWriter
         Dim linia As String
+        Dim naglowek As Boolean = True
 
 
         Try
@@ -330,10 +331,10 @@ Public Class Form1
                     linia = sr.ReadLine()
                     If IsNothing(linia) Then Exit Do
 
-                    If Mid(linia, linia.Length) = ";" Then
+                    If linia.EndsWith(";") Then
                         linia = Mid(linia, 1, linia.Length - 1)
                     End If
-                    If Mid(linia, linia.Length) = ";" Then
+                    If linia.EndsWith(";") Then
                         linia = Mid(linia, 1, linia.Length - 1)
                     End If
                     If Mid(linia, 1, 1) = """" Then
@@ -343,7 +344,9 @@ Public Class Form1
                     End If
 
                     linia = linia.Replace(Chr(130), "")
-                    linia = linia.Replace(Chr(95), "")
+                    ' The header keeps its underscores: the columns biz_name, c_nip and v_nip are read below.
+                    If Not naglowek Then linia = linia.Replace(Chr(95), "")
+                    naglowek = False
                     linia = linia.Replace(Chr(61), "")
 
                     sw.WriteLine(linia)
@@ -1100,6 +1103,14 @@ Public Class Form1
                         TSL_Status.Text = "Zaktualizowano dane kontrahenta: " & vbNewLine & Format(CInt(row(0) & ""),
                             "0000").
                             ToString.Trim & "-" & (row(13) & "").ToString.Trim
+
+                    Catch ex As Exception When _KONT.ID <> 0
+
+                        Form_Status_Dodaj_Opis(
+                            "#CBłąd aktualizacji kontrahenta: " & Format(CInt(row(0) & ""), "0000").ToString.Trim & "-" &
+                            (row(13) & "").ToString.Trim, False, "", False, False)
+                        TSL_Status.Text = "Błąd aktualizacji kontrahenta: " & vbNewLine & Format(CInt(row(0) & ""),
+                            "0000").ToString.Trim & "-" & (row(13) & "").ToString.Trim
 
                     Catch ex As Exception
 

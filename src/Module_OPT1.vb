@@ -278,7 +278,7 @@ Module Module_OPT1
                 ' The full number is split on "/". T1 and D1 are tested on segment 0 first; every
                 ' other branch reads segment 3. So a number with fewer than four segments that
                 ' starts with neither T1 nor D1 raises IndexOutOfRangeException, the outer handler
-                ' logs it, and the document is not saved.
+                ' logs it, and the document is not saved; so is a number with no known symbol.
                 If Not rDokument.TypDokumentu = 301 Then
                     Dim tbl_numer = (_JK_Dokument.Naglowek.NUMER_PELNY & "").Split("/")
                     If tbl_numer(0) = "T1" Then
@@ -310,6 +310,7 @@ Module Module_OPT1
                         Numer = tbl_numer(0)
                     Else
                         oo()
+                        Throw New Exception("Nieznany symbol w numerze dokumentu: " & _JK_Dokument.Naglowek.NUMER_PELNY)
                     End If
                 Else
                     ' For 301 documents only the definition is chosen, by the first three letters

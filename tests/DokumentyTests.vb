@@ -165,7 +165,7 @@ Public Class DokumentyTests
         Importuj(Dokument("45/a/b/FVT"))
         Importuj(Dokument("9/a/b/XYZ"))
         Assert.Equal({"FVT/45/2026", "T1/123/2026", "TA/17/2026"}, Wiersze("TraNag").Select(Function(w) w("TrN_NumerPelny").ToString).OrderBy(Function(n) n))
-        Assert.Contains("Błąd generowania zapisu!", Status.Text)
+        Assert.Contains("Nieznany symbol w numerze dokumentu: 9/a/b/XYZ", Status.Text)
 
         Forma.TSCB_Wielofirmowosc.SelectedIndex = 1      ' DELTA_Demo
         Importuj(Dokument("D1/123"))

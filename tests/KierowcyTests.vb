@@ -57,6 +57,13 @@ Public Class KierowcyTests
         Assert.Equal(4, Wiersze("Kontrahenci").Length)
         Assert.Equal(40, Wiersze("KntAtrybuty", "KnA_PodmiotID = " & _Kowalski("Knt_ID")).Length)
         Assert.Contains("Zaktualizowano dane kontrahenta: 0001-526-000-12-46", Status.Text)
+
+        Using New FileStream(Path.Combine(Folder, "Firmy", "ALFA_Demo.xml"), FileMode.Open, FileAccess.Read, FileShare.Read)
+            Forma.Button_Zapisz.Enabled = True                  ' the database is held by another program: each save fails
+            Forma.Button_Zapisz.PerformClick()
+        End Using
+        Assert.Contains("Błąd aktualizacji kontrahenta: 0007-A13", Status.Text)
+        Assert.Contains("Zakończono import pliku.", Status.Text.Substring(Status.Text.LastIndexOf("0007-A13")))
     End Sub
 
     <Fact>
