@@ -64,7 +64,7 @@ Public Class Form1
 
         TSL_Status.Font = New Drawing.Font(TSL_Status.Font.SystemFontName, 8, FontStyle.Regular)
 
-        _FplID = Rejestr_Odczytaj("Nazwa formy płatności", False)
+        _FplNazwa = Rejestr_Odczytaj("Nazwa formy płatności", False)
 
         _load = False
         TSL_Status.Visible = True
@@ -1136,7 +1136,7 @@ Public Class Form1
                         _KONT.Telefon2 = row(5) & ""
                         _KONT.Email = row(16) & ""
 
-                        Dim _FPL As OP_KASBOLib.FormaPlatnosciClass = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item(" FPl_Nazwa = '" & Replace(_FplID, "'", "''") & "' ")
+                        Dim _FPL As OP_KASBOLib.FormaPlatnosciClass = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item(" FPl_Nazwa = '" & Replace(_FplNazwa, "'", "''") & "' ")
 
                         _KONT.FPlID = _FPL.ID
 

@@ -446,10 +446,10 @@ Module Module_OPT1
     ''' <summary>
     ''' Payment form name used for new bank payment schemes.
     ''' </summary>
-    Public _FplID As String = "przelew"
+    Public _FplNazwa As String = "przelew"
     ''' <summary>
     ''' Adds a scheme only when the contractor has none with this account. It is a single 100%
-    ''' scheme using the payment form named by _FplID. The session is not saved here; the caller
+    ''' scheme using the payment form named by _FplNazwa. The session is not saved here; the caller
     ''' must save it.
     ''' </summary>
     Public Sub JK_Dodaj_Schemat(ByRef _JK_Dokument As _Dokument, ByRef rPlatnik As CDNHeal.Kontrahent, _KontoNR As String)
@@ -463,7 +463,7 @@ Module Module_OPT1
             Try
                 SchematPlatnosci = rPlatnik.SchematyPlatnosci.AddNew
                 SchematPlatnosci.Podmiot = rPlatnik
-                Dim Forma As OP_KASBOLib.FormaPlatnosciClass = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item(" FPl_Nazwa = '" & _FplID & "' ")
+                Dim Forma As OP_KASBOLib.FormaPlatnosciClass = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item(" FPl_Nazwa = '" & _FplNazwa & "' ")
                 SchematPlatnosci.FormaPlatnosci = Forma
                 SchematPlatnosci.NumerujZeroweLp()
                 SchematPlatnosci.Procent = 100

@@ -7,7 +7,7 @@ Public Class DokumentyTests
         Assert.Equal({"ALFA_Demo", "DELTA_Demo"}, Forma.TSCB_Wielofirmowosc.Items.Cast(Of Object).Select(Function(f) f.ToString))
         Assert.Equal("ALFA_Demo", Forma.TSCB_Wielofirmowosc.Text)
         Assert.Equal("SZT", Domyslna_JM)
-        Assert.Equal("przelew", _FplID)
+        Assert.Equal("przelew", _FplNazwa)
     End Sub
 
     <Fact>
