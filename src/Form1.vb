@@ -78,7 +78,7 @@ Public Class Form1
         pom_TYP_PLIKU = "XML"
         _wielePlikow = False
 
-        Dim _encoding As Encoding = Encoding.GetEncoding(65001)
+        Dim _encoding As Encoding = Encoding.UTF8
         Dim _filter As String = "Plik XML|*.xml"
         Dim _FN As String = "*.xml"
 
@@ -137,7 +137,7 @@ Public Class Form1
 
         JK_Dokumenty = New _Dokument() {}
 
-        Dim _encoding As Encoding = Encoding.GetEncoding(65001)
+        Dim _encoding As Encoding = Encoding.UTF8
 
         Refresh()
 
@@ -165,7 +165,7 @@ Public Class Form1
 
                 For Each plik As String In pliki
 
-                    ReDim Preserve JK_Dokumenty(0 To JK_Dokumenty.Length + 0)
+                    ReDim Preserve JK_Dokumenty(JK_Dokumenty.Length)
 
 
                     sr = New StreamReader(plik, _encoding)
