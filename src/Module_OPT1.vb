@@ -453,10 +453,9 @@ Module Module_OPT1
     ''' must save it.
     ''' </summary>
     Public Sub JK_Dodaj_Schemat(ByRef _JK_Dokument As _Dokument, ByRef rPlatnik As CDNHeal.Kontrahent, _KontoNR As String)
-        Dim Kolekcja = rPlatnik.SchematyPlatnosci
         Dim SchematPlatnosci As CDNHeal.SchematPlatnosci
         Try
-            SchematPlatnosci = Kolekcja.Item(" SPL_PodmiotID = " & rPlatnik.ID & " and Spl_RachunekNr  = '" & Replace(_KontoNR & "", "'", "''") & "' ")
+            SchematPlatnosci = rPlatnik.SchematyPlatnosci.Item(" SPL_PodmiotID = " & rPlatnik.ID & " and Spl_RachunekNr  = '" & Replace(_KontoNR & "", "'", "''") & "' ")
             oo()
         Catch ex As Exception
             oo()
